@@ -1,0 +1,25 @@
+namespace USB_Checker
+{
+    /// <summary>
+    /// Holds one device instance id string as returned by SetupAPI, not just the vendor and product
+    /// part.
+    /// </summary>
+    public class SpecialObject
+    {
+        // Private field to hold the original string
+        private string myVar;
+
+        // Constructor that takes a string and stores it
+        public SpecialObject(string input)
+        {
+            myVar = input;
+        }
+
+        // Public property to access the original string
+        public string VIDPID
+        {
+            get { return myVar; }
+            set { myVar = value; }
+        }
+    }
+}
