@@ -1,5 +1,4 @@
 using System;
-using CUsbChecker;
 
 namespace USB_Checker
 {
@@ -7,7 +6,7 @@ namespace USB_Checker
     {
         static void Main(string[] args)
         {
-            CUsbChecker.CUsbChecker cUsbChecker = new CUsbChecker.CUsbChecker();
+            CUsbChecker cUsbChecker = new CUsbChecker();
             int num = 0;
             // args[0] and args[1] are read with no length check; fewer than two arguments throws
             // before anything prints.

@@ -14,10 +14,10 @@ Module NewModule
     Declare Auto Function PassThruReadVersion Lib "lcvci32.dll" (ByVal gulDeviceID As UInt32, ByRef FirmVer As Byte, ByRef DLLVer As Byte, ByRef APIVer As Byte) As UInt32
 
     ''' <summary>
-    ''' ByRef String passes a pointer to a string pointer, and Auto marshals the text as Unicode on
-    ''' current Windows.
+    ''' ByRef String passes a pointer to a string pointer, and the text is marshalled as Unicode, as
+    ''' Auto does on current Windows.
     ''' </summary>
-    Declare Auto Function PassThruOpen Lib "lcvci32.dll" (ByRef ucName As String, ByRef DeviceID As UInt32) As UInt32
+    Declare Unicode Function PassThruOpen Lib "lcvci32.dll" (ByRef ucName As String, ByRef DeviceID As UInt32) As UInt32
 
     Declare Auto Function PassThruClose Lib "lcvci32.dll" (ByVal DeviceID As UInt32) As UInt32
 
