@@ -23,7 +23,7 @@ static int read_line(const char *dir, const char *name, const char *file, char *
     return 1;
 }
 
-void *SetupDiGetClassDevs(const void *classGuid, const char *enumerator, void *hwndParent, int flags)
+void *SetupDiGetClassDevs(const void *classGuid, const char *enumerator, int hwndParent, int flags)
 {
     const char *root = getenv("SETUPAPI_USB_ROOT");
     struct dirent **names;
