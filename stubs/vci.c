@@ -45,8 +45,9 @@ static int connected(void)
         waiting = 0;
     }
     memset(versions, 0, sizeof versions);
+    int app;
     while (fscanf(f, "%31s %x", name, &version) == 2)
-        if (app_named(name) >= 0) versions[app_named(name)] = version;
+        if ((app = app_named(name)) >= 0) versions[app] = version;
     fclose(f);
     return 1;
 }
@@ -98,6 +99,7 @@ unsigned char USB_Restore_Hardware(void)
 unsigned char USB_Transmit_Message(int count, const unsigned char *m)
 {
     unsigned char *r;
+    unsigned crc;
     int app, offset, length;
     switch (m[5]) {
     case 33: /* CHANGE_CHAN_ADD */
@@ -128,9 +130,10 @@ unsigned char USB_Transmit_Message(int count, const unsigned char *m)
         break;
     case 85: /* WRITE_SECTOR */
         length = m[11] << 8 | m[12];
+        crc = ram_crc(length);
         r = reply(0, 88, 10);
-        r[7] = ram_crc(length) >> 8;
-        r[8] = ram_crc(length);
+        r[7] = crc >> 8;
+        r[8] = crc;
         if (running == FOS && !(m[7] | m[8] | m[9] | m[10]) && (app = app_named((const char *)ram + 2)) >= 0)
             set_version(app, ram);
         else if (running == STBOOT && erased)
