@@ -45,6 +45,10 @@ void *SetupDiGetClassDevs(const void *classGuid, const char *enumerator, int hwn
 
 int SetupDiEnumDeviceInfo(DeviceList *list, int memberIndex, SP_DEVINFO_DATA *data)
 {
+    if (data->cbSize != sizeof *data) {
+        errno = 1784; /* ERROR_INVALID_USER_BUFFER */
+        return 0;
+    }
     if (memberIndex >= list->count) {
         errno = 259; /* ERROR_NO_MORE_ITEMS */
         return 0;

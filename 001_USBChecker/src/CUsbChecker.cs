@@ -58,9 +58,9 @@ namespace USB_Checker
                 SetupApi.SP_DEVINFO_DATA deviceInfoData = new SetupApi.SP_DEVINFO_DATA();
                 do
                 {
-                    // The size must be reset before every call because SetupAPI checks cbSize; 28
-                    // matches the 32-bit layout of this struct.
-                    deviceInfoData.cbSize = 28;
+                    // The size must be reset before every call because SetupAPI checks cbSize; it
+                    // is the struct's size in this process, 28 bytes in 32-bit and 32 in 64-bit.
+                    deviceInfoData.cbSize = Marshal.SizeOf(deviceInfoData);
                     deviceInfoData.classGuid = Guid.Empty;
                     deviceInfoData.devInst = 0;
                     deviceInfoData.reserved = IntPtr.Zero;
