@@ -4,8 +4,9 @@
  * The device is connected only while the environment variable VCI_STATE names an existing state
  * file: plain text, a line per application with its version in hex ("LCVCI 100B", "STBOOT 0102",
  * "EOLTST 0100", and "ST 0201" for the slave processor). A state file not seen before is a device
- * just powered on: it runs LCVCI. Frames both ways are [0]=0x7E, [3]=4, [4]=protocol (0 main,
- * 1 slave), [5]=command, data from [6], the last byte a checksum.
+ * just powered on: it runs LCVCI. Frames both ways are [0]=0x7E, [1..2]=the count of bytes from [3]
+ * up to the checksum, [3]=4, [4]=protocol (0 main, 1 slave), [5]=command, data from [6], the last
+ * byte a checksum. A frame whose count is wrong is dropped unanswered.
  *
  * The real images' layout is not known, so this stand-in has its own rule for versions after a
  * flash: a sector written at address 0 while Ez-FOS runs is a directory sector holding the image's
@@ -66,7 +67,7 @@ static unsigned char *reply(int protocol, int command, int length)
     unsigned char *r = replies[slot];
     memset(r, 0, sizeof replies[0]);
     r[0] = 0x7E;
-    r[2] = length;
+    r[2] = length - 4;
     r[3] = 4;
     r[4] = protocol;
     r[5] = command;
@@ -101,6 +102,7 @@ unsigned char USB_Transmit_Message(int count, const unsigned char *m)
     unsigned char *r;
     unsigned crc;
     int app, offset, length;
+    if ((m[1] << 8 | m[2]) != count - 4) return 0;
     switch (m[5]) {
     case 33: /* CHANGE_CHAN_ADD */
         if ((app = app_named((const char *)m + 6)) >= 0) running = app;
@@ -168,9 +170,10 @@ static void text64(char *buffer, const char *text)
     memcpy(buffer, text, strlen(text));
 }
 
-unsigned PassThruOpen(const void *name, unsigned *deviceId)
+/* The VCI answers to the blank name, narrow text of spaces; any other name is no device here. */
+unsigned PassThruOpen(const char *name, unsigned *deviceId)
 {
-    if (!connected()) return 8; /* ERR_DEVICE_NOT_CONNECTED */
+    if (!connected() || !*name || name[strspn(name, " ")]) return 8; /* ERR_DEVICE_NOT_CONNECTED */
     *deviceId = 1;
     return 0;
 }

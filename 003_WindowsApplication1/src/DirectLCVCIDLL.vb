@@ -10,6 +10,7 @@ Module DirectLCVCIDLL
             FlushUSB()
         Catch ex As Exception
             Log("Unable to Open VCI Comm")
+            OpenVCIComm = -1
         End Try
     End Function
 
@@ -41,11 +42,13 @@ Module DirectLCVCIDLL
         Try
             lRet = PassThruReadVersion(lHandle, FirmDLLApi_version(0), DLL_version(0), API_version(0))
         Catch ex As Exception
+            PassThruClose(lHandle)
             GetDLLVersionInfo = -2
             Exit Function
         End Try
 
         If lRet > 0 Then
+            PassThruClose(lHandle)
             GetDLLVersionInfo = lRet
             Exit Function
         End If

@@ -40,7 +40,7 @@ Module Module1
     Public iUpdateFileResult As Integer
     'From LCVCIDLL
     Public iState As Integer = 0
-    Public Declare Sub Sleep Lib "kernel32" (ByVal dwMilliseconds As Long)
+    Public Declare Sub Sleep Lib "kernel32" (ByVal dwMilliseconds As Integer)
     Public iReturncode As Integer
     Public LogPath As String
     Public BaseDataFilePath As String
@@ -456,7 +456,7 @@ Module Module1
             SendBuff(Index) = PacketData(Index - 8)
         Next
         'Add the length
-        SendBuff(2) = SendBuff.Length
+        SendBuff(2) = SendBuff.Length - 4
         'Add the checksum
         SendBuff(Index) = Checksum(SendBuff, 3, Index - 1)
         NewModule.USB_Transmit_Message(SendBuff.Length, SendBuff(0))
@@ -853,7 +853,7 @@ Module Module1
 
         SendBuffer(0) = _SOM
         SendBuffer(1) = 0
-        SendBuffer(2) = 2
+        SendBuffer(2) = 3
         SendBuffer(3) = 4
         SendBuffer(4) = 0
         SendBuffer(5) = _GET_STORAGE_INFO

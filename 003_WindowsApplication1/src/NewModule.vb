@@ -14,10 +14,9 @@ Module NewModule
     Declare Auto Function PassThruReadVersion Lib "lcvci32.dll" (ByVal gulDeviceID As UInt32, ByRef FirmVer As Byte, ByRef DLLVer As Byte, ByRef APIVer As Byte) As UInt32
 
     ''' <summary>
-    ''' ByRef String passes a pointer to a string pointer, and the text is marshalled as Unicode, as
-    ''' Auto does on current Windows.
+    ''' ByVal String passes a pointer to the name's narrow (ANSI) text.
     ''' </summary>
-    Declare Unicode Function PassThruOpen Lib "lcvci32.dll" (ByRef ucName As String, ByRef DeviceID As UInt32) As UInt32
+    Declare Ansi Function PassThruOpen Lib "lcvci32.dll" (ByVal ucName As String, ByRef DeviceID As UInt32) As UInt32
 
     Declare Auto Function PassThruClose Lib "lcvci32.dll" (ByVal DeviceID As UInt32) As UInt32
 

@@ -85,6 +85,7 @@ Public Class VCI_Update_Form
                                 State.Enabled = True
                             Else
                                 Log("Required NXPUpdate file not found. Update is aborting.")
+                                DirectLCVCIDLL.CloseVCIComm()
                                 UserMsg.Text = My.Resources.No_Files
                                 Environment.ExitCode = 1
                                 CloseIt.Visible = True
@@ -165,6 +166,7 @@ Public Class VCI_Update_Form
                             Me.UseWaitCursor = False
                             Application.DoEvents()
                         Case -1
+                            DirectLCVCIDLL.CloseVCIComm()
                             UserMsg.Text = My.Resources.No_Files
                             CloseIt.Visible = True
                             Environment.ExitCode = 1
@@ -174,6 +176,7 @@ Public Class VCI_Update_Form
                     End Select
                 Else
                     Log("Did not find a NXPUpdate file.")
+                    DirectLCVCIDLL.CloseVCIComm()
                     UserMsg.Text = My.Resources.No_Files
                     Environment.ExitCode = 1
                     CloseIt.Visible = True
