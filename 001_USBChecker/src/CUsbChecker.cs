@@ -43,10 +43,10 @@ namespace USB_Checker
         {
             DisplayMessage($"GetUsbDevices() enter");
             List<SpecialObject> listUsbDevices = new List<SpecialObject>();
-            Guid GUID_BUSTYPE_USB = new Guid("a5dcbf10-6530-11d2-901f-00c04fb951ed");
+            Guid GUID_DEVINTERFACE_USB_DEVICE = new Guid("a5dcbf10-6530-11d2-901f-00c04fb951ed");
             string? enumerator = null;
             int flags = SetupApi.DIGCF_DEVICEINTERFACE | SetupApi.DIGCF_PRESENT;
-            IntPtr deviceInfoSet = SetupApi.SetupDiGetClassDevs(ref GUID_BUSTYPE_USB, enumerator, 0, flags);
+            IntPtr deviceInfoSet = SetupApi.SetupDiGetClassDevs(ref GUID_DEVINTERFACE_USB_DEVICE, enumerator, 0, flags);
             if (deviceInfoSet == IntPtr.Zero)
             {
                 DisplayMessage("Failed to get usb device information ");
@@ -68,9 +68,9 @@ namespace USB_Checker
                     {
                         int lastError = Marshal.GetLastWin32Error();
                         DisplayMessage($"GetUsbDevices():SetupDiEnumDeviceInfo - Last Error = {new Win32Exception(lastError)}");
-                        // Only ERROR_NO_MORE_FILES ends the loop; other failures are reported and
+                        // Only ERROR_NO_MORE_ITEMS ends the loop; other failures are reported and
                         // the next index is tried.
-                        if (lastError == (int)SetupApi.ERROR_NO_MORE_FILES)
+                        if (lastError == (int)SetupApi.ERROR_NO_MORE_ITEMS)
                         {
                             atEnd = true;
                         }

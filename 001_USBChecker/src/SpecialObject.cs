@@ -7,19 +7,19 @@ namespace USB_Checker
     public class SpecialObject
     {
         // Private field to hold the original string
-        private string myVar;
+        private string _instanceId;
 
         // Constructor that takes a string and stores it
         public SpecialObject(string input)
         {
-            myVar = input;
+            _instanceId = input;
         }
 
         // Public property to access the original string
         public string VIDPID
         {
-            get { return myVar; }
-            set { myVar = value; }
+            get { return _instanceId; }
+            set { _instanceId = value; }
         }
     }
 }
