@@ -138,12 +138,12 @@ Module Module1
             Exit Function
         End Try
 
-        Dim blah As UInteger = NXPFile(4)
-        NXPDestAddress = blah << 24
-        blah = NXPFile(5)
-        NXPDestAddress = NXPDestAddress + (blah << 16)
-        blah = NXPFile(6)
-        NXPDestAddress = NXPDestAddress + (blah << 8)
+        Dim AddressByte As UInteger = NXPFile(4)
+        NXPDestAddress = AddressByte << 24
+        AddressByte = NXPFile(5)
+        NXPDestAddress = NXPDestAddress + (AddressByte << 16)
+        AddressByte = NXPFile(6)
+        NXPDestAddress = NXPDestAddress + (AddressByte << 8)
         NXPDestAddress = NXPDestAddress + NXPFile(7)
         For Index = 2 To NXPFileSize - 1
             LocalChecksum = LocalChecksum - NXPFile(Index)
@@ -160,7 +160,7 @@ Module Module1
     End Function
 
     Public Sub SetTargetCodeBlock(ByVal FlashAddress As UInt32)
-        Select Case NXPDestAddress
+        Select Case FlashAddress
             Case 0 To &H7FFF
                 NXPTargetCodeBlock = 0
             Case &H8000 To &HFFFF
@@ -210,12 +210,12 @@ Module Module1
 
         LoadedFileInfo = My.Computer.FileSystem.GetFileInfo(strFilename)
         STFileSize = CUInt(LoadedFileInfo.Length)
-        Dim blah As UInteger = STFile(4)
-        STDestAddress = blah << 24
-        blah = STFile(5)
-        STDestAddress = STDestAddress + (blah << 16)
-        blah = STFile(6)
-        STDestAddress = STDestAddress + (blah << 8)
+        Dim AddressByte As UInteger = STFile(4)
+        STDestAddress = AddressByte << 24
+        AddressByte = STFile(5)
+        STDestAddress = STDestAddress + (AddressByte << 16)
+        AddressByte = STFile(6)
+        STDestAddress = STDestAddress + (AddressByte << 8)
         STDestAddress = STDestAddress + STFile(7)
 
         If (STFile(0) = 2) Then
@@ -420,15 +420,15 @@ Module Module1
     Public Sub UpdateRAMDataChecksum(ByRef RAMDataChecksum As Long, ByVal NewData As Byte)
         RAMDataChecksum = RAMDataChecksum Xor CType(NewData, Int32) << 8
 
-        Dim CRC As Byte = 0
+        Dim Bit As Byte = 0
         Do
             If ((RAMDataChecksum And &H8000) <> 0) Then
                 RAMDataChecksum = (RAMDataChecksum << 1 Xor &H1021)
             Else
                 RAMDataChecksum = (RAMDataChecksum << 1)
             End If
-            CRC += 1
-        Loop Until CRC > 7
+            Bit += 1
+        Loop Until Bit > 7
 
         RAMDataChecksum = RAMDataChecksum And &HFFFF
     End Sub

@@ -39,7 +39,7 @@ Public Class VCI_Update_Form
     ''' can let another Tick run the same case again while it is still in progress. A case that
     ''' leaves the timer off waits for a button click.
     ''' </summary>
-    Private Sub Timer1_Tick(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles State.Tick
+    Private Sub State_Tick(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles State.Tick
         Dim Status As Short
 
         'State machine
