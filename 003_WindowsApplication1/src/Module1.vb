@@ -444,9 +444,9 @@ Module Module1
         SendBuff(0) = _SOM
         SendBuff(1) = 0
         SendBuff(2) = 5
-        SendBuff(3) = 4
-        SendBuff(4) = 0
-        SendBuff(5) = &H53
+        SendBuff(3) = _VCI_MSG_TYPE
+        SendBuff(4) = _NXP_PROTOCOL
+        SendBuff(5) = _WRITE_RAM
         SendBuff(6) = (FileIndex And &HFF00) >> 8
         SendBuff(7) = FileIndex And &HFF
         'Expand the buffer to let room for the data including the packet index
@@ -464,7 +464,7 @@ Module Module1
             iReturnSize = DirectLCVCIDLL.ReadFromVCI(RecvBuff(0), 2000)
             If (iReturnSize > 0) Then
                 If (iReturnSize > 1) Then
-                    If (RecvBuff(5) = &H53) Then
+                    If (RecvBuff(5) = _WRITE_RAM_RESPONSE) Then
                         WritePacketResponse = RecvBuff(6)
                         WritePacketResponse = WritePacketResponse << 8
                         WritePacketResponse = WritePacketResponse + RecvBuff(7)
@@ -502,8 +502,8 @@ Module Module1
         SendBuff(0) = _SOM
         SendBuff(1) = 0
         SendBuff(2) = 3
-        SendBuff(3) = 4
-        SendBuff(4) = 0
+        SendBuff(3) = _VCI_MSG_TYPE
+        SendBuff(4) = _NXP_PROTOCOL
         SendBuff(5) = _WARM_RESTART
         SendBuff(6) = Checksum(SendBuff, 3, 5)
         NewModule.USB_Transmit_Message(SendBuff.Length, SendBuff(0))
@@ -519,8 +519,8 @@ Module Module1
         SendBuffer(0) = _SOM
         SendBuffer(1) = 0
         SendBuffer(2) = 4
-        SendBuffer(3) = 4
-        SendBuffer(4) = 0
+        SendBuffer(3) = _VCI_MSG_TYPE
+        SendBuffer(4) = _NXP_PROTOCOL
         SendBuffer(5) = _ERASE_FLASH
         SendBuffer(6) = Block
         SendBuffer(7) = Checksum(SendBuffer, 3, 6)
@@ -534,8 +534,8 @@ Module Module1
         SendBuffer(0) = _SOM
         SendBuffer(1) = 0
         SendBuffer(2) = 4
-        SendBuffer(3) = 4
-        SendBuffer(4) = 0
+        SendBuffer(3) = _VCI_MSG_TYPE
+        SendBuffer(4) = _NXP_PROTOCOL
         SendBuffer(5) = _INIT_RAM
         SendBuffer(6) = InitValue
         SendBuffer(7) = Checksum(SendBuffer, 3, 6)
@@ -568,8 +568,8 @@ Module Module1
         SendBuffer(0) = _SOM
         SendBuffer(1) = 0
         SendBuffer(2) = 3
-        SendBuffer(3) = 4
-        SendBuffer(4) = 0
+        SendBuffer(3) = _VCI_MSG_TYPE
+        SendBuffer(4) = _NXP_PROTOCOL
         SendBuffer(5) = _READ_VERSION
         SendBuffer(6) = Checksum(SendBuffer, 3, 5)
         NewModule.USB_Transmit_Message(SendBuffer.Length, SendBuffer(0))
@@ -577,7 +577,7 @@ Module Module1
             iReturnSize = DirectLCVCIDLL.ReadFromVCI(RecvBuffer(0), 1000)
             If (iReturnSize > 0) Then
                 If (iReturnSize > 9) Then
-                    If (RecvBuffer(4) = 0 And RecvBuffer(5) = _READ_VERSION) Then
+                    If (RecvBuffer(4) = _NXP_PROTOCOL And RecvBuffer(5) = _READ_VERSION) Then
                         VIMVersion = RecvBuffer(8)
                         VIMVersion = VIMVersion << 8
                         VIMVersion = VIMVersion + RecvBuffer(9)
@@ -629,8 +629,8 @@ Module Module1
         SendBuffer(0) = _SOM
         SendBuffer(1) = 0
         SendBuffer(2) = 3
-        SendBuffer(3) = 4
-        SendBuffer(4) = 0
+        SendBuffer(3) = _VCI_MSG_TYPE
+        SendBuffer(4) = _NXP_PROTOCOL
         SendBuffer(5) = _READ_VERSION
         SendBuffer(6) = Checksum(SendBuffer, 3, 5)
         NewModule.USB_Transmit_Message(SendBuffer.Length, SendBuffer(0))
@@ -638,7 +638,7 @@ Module Module1
             iReturnSize = DirectLCVCIDLL.ReadFromVCI(RecvBuffer(0), 1000)
             If (iReturnSize > 0) Then
                 If (iReturnSize > 9) Then
-                    If (RecvBuffer(4) = 0 And RecvBuffer(5) = _READ_VERSION) Then
+                    If (RecvBuffer(4) = _NXP_PROTOCOL And RecvBuffer(5) = _READ_VERSION) Then
                         VIMVersion = RecvBuffer(8)
                         VIMVersion = VIMVersion << 8
                         VIMVersion = VIMVersion + RecvBuffer(9)
@@ -671,8 +671,8 @@ Module Module1
         SendBuff(0) = _SOM
         SendBuff(1) = 0
         SendBuff(2) = 12
-        SendBuff(3) = 4
-        SendBuff(4) = 0
+        SendBuff(3) = _VCI_MSG_TYPE
+        SendBuff(4) = _NXP_PROTOCOL
         SendBuff(5) = _WRITE_SECTOR
         SendBuff(6) = Block
         SendBuff(7) = (FlashIndex And &HFF000000) >> 24
@@ -688,7 +688,7 @@ Module Module1
         Do
             iReturnSize = DirectLCVCIDLL.ReadFromVCI(RecvBuff(0), 2000)
             If (iReturnSize > 6) Then
-                If (RecvBuff(4) = 0) Then
+                If (RecvBuff(4) = _NXP_PROTOCOL) Then
                     If (RecvBuff(5) = _WRITE_SECTOR_RESPONSE) Then
                         WriteSectorResponse = RecvBuff(7)
                         WriteSectorResponse = WriteSectorResponse << 8
@@ -720,7 +720,7 @@ Module Module1
         SendBuffer(0) = _SOM
         SendBuffer(1) = 0
         SendBuffer(2) = 3
-        SendBuffer(3) = 4
+        SendBuffer(3) = _VCI_MSG_TYPE
         SendBuffer(4) = _ST_PROTOCOL
         SendBuffer(5) = _READ_VERSION
         SendBuffer(6) = Checksum(SendBuffer, 3, 5)
@@ -854,8 +854,8 @@ Module Module1
         SendBuffer(0) = _SOM
         SendBuffer(1) = 0
         SendBuffer(2) = 3
-        SendBuffer(3) = 4
-        SendBuffer(4) = 0
+        SendBuffer(3) = _VCI_MSG_TYPE
+        SendBuffer(4) = _NXP_PROTOCOL
         SendBuffer(5) = _GET_STORAGE_INFO
         SendBuffer(6) = Checksum(SendBuffer, 3, 5)
         NewModule.USB_Transmit_Message(SendBuffer.Length, SendBuffer(0))
@@ -885,8 +885,8 @@ Module Module1
             Run_FOS(0) = _SOM
             Run_FOS(1) = 0
             Run_FOS(2) = 10
-            Run_FOS(3) = 4
-            Run_FOS(4) = 0
+            Run_FOS(3) = _VCI_MSG_TYPE
+            Run_FOS(4) = _NXP_PROTOCOL
             Run_FOS(5) = _CHANGE_CHAN_ADD
             Run_FOS(6) = &H45
             Run_FOS(7) = &H7A
@@ -913,8 +913,8 @@ Module Module1
             Run_VCI(0) = _SOM
             Run_VCI(1) = 0
             Run_VCI(2) = 9
-            Run_VCI(3) = 4
-            Run_VCI(4) = 0
+            Run_VCI(3) = _VCI_MSG_TYPE
+            Run_VCI(4) = _NXP_PROTOCOL
             Run_VCI(5) = _CHANGE_CHAN_ADD
             Run_VCI(6) = &H4C
             Run_VCI(7) = &H43
@@ -940,8 +940,8 @@ Module Module1
             Run_ST(0) = _SOM
             Run_ST(1) = 0
             Run_ST(2) = 10
-            Run_ST(3) = 4
-            Run_ST(4) = 0
+            Run_ST(3) = _VCI_MSG_TYPE
+            Run_ST(4) = _NXP_PROTOCOL
             Run_ST(5) = _CHANGE_CHAN_ADD
             Run_ST(6) = &H53
             Run_ST(7) = &H54
@@ -969,8 +969,8 @@ Module Module1
             Run_EOL(0) = _SOM
             Run_EOL(1) = 0
             Run_EOL(2) = 10
-            Run_EOL(3) = 4
-            Run_EOL(4) = 0
+            Run_EOL(3) = _VCI_MSG_TYPE
+            Run_EOL(4) = _NXP_PROTOCOL
             Run_EOL(5) = _CHANGE_CHAN_ADD
             Run_EOL(6) = &H45
             Run_EOL(7) = &H4F

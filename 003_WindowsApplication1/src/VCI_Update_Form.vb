@@ -73,7 +73,7 @@ Public Class VCI_Update_Form
                             iState = 5
                             State.Enabled = True
                         Else
-                            Status = GetNXPFile(0)
+                            Status = GetNXPFile(_NXPUPDATE)
                             If (Status > 0) Then
 
                                 UserMsg.Text = My.Resources.Current_version + " " + FirmVersion
@@ -97,7 +97,7 @@ Public Class VCI_Update_Form
                         ' The -VERSION path never opens communications and only reports versions.
                         ' Its Status is not checked, so the available version shows whatever
                         ' NXPFileVer holds at that point.
-                        Status = GetNXPFile(0)
+                        Status = GetNXPFile(_NXPUPDATE)
 
                         UserMsg.Text = My.Resources.Current_version + " " + FirmVersion
                         UserMsg.Text += vbCr + My.Resources.Available_Update + " " + Format((NXPFileVer And 61440) >> 12, "D") + "." + Format((NXPFileVer And 3840) >> 8, "D") + "." + Format((NXPFileVer And 240) >> 4, "D") + "." + Format((NXPFileVer And 15), "D")
@@ -141,7 +141,7 @@ Public Class VCI_Update_Form
                 State.Enabled = False
                 Me.UseWaitCursor = True
 
-                Status = GetNXPFile(0)
+                Status = GetNXPFile(_NXPUPDATE)
                 If (Status > 0) Then
                     ' A result of 1 flashes at once, 0 asks first with Yes and No, and -1 stops
                     ' with the no-files message.
@@ -189,8 +189,8 @@ Public Class VCI_Update_Form
                 Me.UseWaitCursor = True
                 Application.DoEvents()
                 ProgressBar1.Maximum = 100
-                ' Flashing runs in a fixed order: the first NXP image, then the GetNXPFile(1) and
-                ' GetNXPFile(2) images, then the slave file through ReflashST. Any negative status
+                ' Flashing runs in a fixed order: the NXPUpdate image, then the STBootUpdate and
+                ' EOLUpdate images, then the slave file through ReflashST. Any negative status
                 ' goes to state 4.
                 iProgress = 0
                 ProgressBar1.Visible = True
@@ -203,7 +203,7 @@ Public Class VCI_Update_Form
                     Application.DoEvents()
                 Else
                     Application.DoEvents()
-                    Status = GetNXPFile(1)
+                    Status = GetNXPFile(_STBOOTUPDATE)
                     Application.DoEvents()
                     If (Status < 0) Then
                         iState = 4
@@ -224,7 +224,7 @@ Public Class VCI_Update_Form
                         ProgressBar1.Value = iProgress
                     End If
                     Application.DoEvents()
-                    Status = GetNXPFile(2)
+                    Status = GetNXPFile(_EOLUpdate)
                     Application.DoEvents()
                     If (Status < 0) Then
                         iState = 4
@@ -373,7 +373,7 @@ Public Class VCI_Update_Form
         CloseIt.Text = My.Resources.Close
 
         State.Interval = 100
-        Me.Text = "VIM Updater 1.0.11.0"
+        Me.Text = "VIM Updater " + _VERSION
 
 
         BaseDataFilePath = Application.StartupPath
@@ -391,13 +391,13 @@ Public Class VCI_Update_Form
 
         Log("Update program started.")
 
-        iCurrentApp = 0
+        iCurrentApp = _Unknown
         If (My.Application.CommandLineArgs.Count > 0) Then
             If (My.Application.CommandLineArgs(0) = "-DRIVER") Then
                 Me.Top = 10
                 Me.Left = 10
             ElseIf (My.Application.CommandLineArgs(0) = "-VERSION") Then
-                Me.Text = "VIM Details 1.0.11.0"
+                Me.Text = "VIM Details " + _VERSION
             End If
         End If
 
