@@ -77,7 +77,7 @@ Public Class VCI_Update_Form
                             If (Status > 0) Then
 
                                 UserMsg.Text = My.Resources.Current_version + " " + FirmVersion
-                                UserMsg.Text += vbCr + My.Resources.Available_Update + " " + Format((NXPFileVer And 61440) >> 12, "D") + "." + Format((NXPFileVer And 3840) >> 8, "D") + "." + Format((NXPFileVer And 240) >> 4, "D") + "." + Format((NXPFileVer And 15), "D")
+                                UserMsg.Text += vbCr + My.Resources.Available_Update + " " + Format((NXPFileVer And &HF000) >> 12, "D") + "." + Format((NXPFileVer And &HF00) >> 8, "D") + "." + Format((NXPFileVer And &HF0) >> 4, "D") + "." + Format((NXPFileVer And &HF), "D")
                                 UserMsg.Text += vbCr + My.Resources.DLL_Version + " " + DLLVersion
                                 UserMsg.Text += vbCr
                                 UserMsg.Text += vbCr
@@ -100,7 +100,7 @@ Public Class VCI_Update_Form
                         Status = GetNXPFile(_NXPUPDATE)
 
                         UserMsg.Text = My.Resources.Current_version + " " + FirmVersion
-                        UserMsg.Text += vbCr + My.Resources.Available_Update + " " + Format((NXPFileVer And 61440) >> 12, "D") + "." + Format((NXPFileVer And 3840) >> 8, "D") + "." + Format((NXPFileVer And 240) >> 4, "D") + "." + Format((NXPFileVer And 15), "D")
+                        UserMsg.Text += vbCr + My.Resources.Available_Update + " " + Format((NXPFileVer And &HF000) >> 12, "D") + "." + Format((NXPFileVer And &HF00) >> 8, "D") + "." + Format((NXPFileVer And &HF0) >> 4, "D") + "." + Format((NXPFileVer And &HF), "D")
                         UserMsg.Text += vbCr + My.Resources.DLL_Version + " " + DLLVersion + vbCrLf
 
                         CloseIt.Visible = True
@@ -148,7 +148,7 @@ Public Class VCI_Update_Form
                     Select Case (CheckNXPFile(NXPFile, NXPFileSize))
                         Case 1
                             UserMsg.Text = My.Resources.Current_version + " " + FirmVersion
-                            UserMsg.Text += vbCr + My.Resources.Available_Update + " " + Format((NXPFileVer And 61440) >> 12, "D") + "." + Format((NXPFileVer And 3840) >> 8, "D") + "." + Format((NXPFileVer And 240) >> 4, "D") + "." + Format((NXPFileVer And 15), "D")
+                            UserMsg.Text += vbCr + My.Resources.Available_Update + " " + Format((NXPFileVer And &HF000) >> 12, "D") + "." + Format((NXPFileVer And &HF00) >> 8, "D") + "." + Format((NXPFileVer And &HF0) >> 4, "D") + "." + Format((NXPFileVer And &HF), "D")
                             UserMsg.Text += vbCr + My.Resources.DLL_Version + " " + DLLVersion
                             UserMsg.Text += vbCr
                             UserMsg.Text += vbCr
@@ -156,9 +156,9 @@ Public Class VCI_Update_Form
                             State.Enabled = True
                         Case 0
                             UserMsg.Text = My.Resources.Current_version + " " + FirmVersion
-                            UserMsg.Text += vbCr + My.Resources.Available_Update + " " + Format((NXPFileVer And 61440) >> 12, "D") + "." + Format((NXPFileVer And 3840) >> 8, "D") + "." + Format((NXPFileVer And 240) >> 4, "D") + "." + Format((NXPFileVer And 15), "D")
+                            UserMsg.Text += vbCr + My.Resources.Available_Update + " " + Format((NXPFileVer And &HF000) >> 12, "D") + "." + Format((NXPFileVer And &HF00) >> 8, "D") + "." + Format((NXPFileVer And &HF0) >> 4, "D") + "." + Format((NXPFileVer And &HF), "D")
                             UserMsg.Text += vbCr + My.Resources.DLL_Version + " " + DLLVersion + vbCrLf
-                            UserMsg.Text += vbCr + vbCr + My.Resources.Like_to_reinstall + " " + Format((NXPFileVer And 61440) >> 12, "D") + "." + Format((NXPFileVer And 3840) >> 8, "D") + "." + Format((NXPFileVer And 240) >> 4, "D") + "." + Format((NXPFileVer And 15), "D")
+                            UserMsg.Text += vbCr + vbCr + My.Resources.Like_to_reinstall + " " + Format((NXPFileVer And &HF000) >> 12, "D") + "." + Format((NXPFileVer And &HF00) >> 8, "D") + "." + Format((NXPFileVer And &HF0) >> 4, "D") + "." + Format((NXPFileVer And &HF), "D")
                             ' The timer stays off here. Yes_Click then moves to state 2 and
                             ' No_Click to state 6.
                             Yes.Visible = True
@@ -194,7 +194,7 @@ Public Class VCI_Update_Form
                 ' goes to state 4.
                 iProgress = 0
                 ProgressBar1.Visible = True
-                UserMsg.Text += My.Resources.Updating_to + " " + Format((NXPFileVer And 61440) >> 12, "D") + "." + Format((NXPFileVer And 3840) >> 8, "D") + "." + Format((NXPFileVer And 240) >> 4, "D") + "." + Format((NXPFileVer And 15), "D")
+                UserMsg.Text += My.Resources.Updating_to + " " + Format((NXPFileVer And &HF000) >> 12, "D") + "." + Format((NXPFileVer And &HF00) >> 8, "D") + "." + Format((NXPFileVer And &HF0) >> 4, "D") + "." + Format((NXPFileVer And &HF), "D")
                 UserMsg.Text += vbCr + My.Resources.Updating
                 Application.DoEvents()
                 If (ReflashNXP() < 0) Then
