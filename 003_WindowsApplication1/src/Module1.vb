@@ -758,7 +758,7 @@ Module Module1
                 VCI_Update_Form.No.Visible = False
                 Log("Transferring NXP firmware version " & Format(NXPFileVer, "X"))
                 iProgressMultiplier = 24
-                UpdateResult = WriteDataToFlashBlock(NXPFileProgram, NXPFileSize - 512 - 8, NXPTargetCodeBlock, CType(BlockReletiveAddress(NXPDestAddress), UInt32), &HFF)
+                UpdateResult = WriteDataToFlashBlock(NXPFileProgram, NXPFileSize - 512 - 8, NXPTargetCodeBlock, BlockReletiveAddress(NXPDestAddress), &HFF)
                 Application.DoEvents()
                 If ((NXPFileSize - 512 - 8) > 0) Then
                     If (UpdateResult > 0) Then
@@ -816,7 +816,7 @@ Module Module1
                 VCI_Update_Form.ProgressBar1.Visible = True
                 Log("Transferring ST firmware version " & Format(STFileVer, "X"))
                 iProgressMultiplier = 25
-                UpdateResult = WriteDataToFlashBlock(STFileProgram, STFileSize - 512 - 8, _ST_CODE_BLOCK, CType(STDestAddress - &H8000000, UInt32), &HFF)
+                UpdateResult = WriteDataToFlashBlock(STFileProgram, STFileSize - 512 - 8, _ST_CODE_BLOCK, STDestAddress - &H8000000, &HFF)
                 If (UpdateResult > 0) Then
                     Dim VCISlaveVersion As UInt16 = GetVCISlaveVersion()
                     If (STFileVer = VCISlaveVersion) Then
